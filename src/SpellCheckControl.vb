@@ -26,7 +26,7 @@ Public Class SpellCheckControl
     ''' </summary>
     Public Function GetSpellingErrorRanges() As CharacterRange()
         Dim ranges As New List(Of CharacterRange)
-        If myHunspell IsNot Nothing AndAlso myText IsNot Nothing Then
+        If myHunspell IsNot Nothing Then
             For Each word As Match In Regex.Matches(myText, "\p{L}+('\p{L}+)*")
                 If Not myHunspell.Spell(word.Value) Then ranges.Add(New CharacterRange(word.Index, word.Length))
             Next
