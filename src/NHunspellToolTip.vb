@@ -83,7 +83,7 @@ Public Class NHunspellToolTip
 
 
         ' Each attempt can fail on only one missing native DLL. Writing it and retrying lets the
-        ' next missing one appear. Any other outcome leaves the loop after one attempt.
+        ' next missing one appear. A failed write, or any other outcome, leaves the loop.
         While True
 
             Try
@@ -107,6 +107,7 @@ Public Class NHunspellToolTip
                                 IO.File.WriteAllBytes(mypath, My.Resources.Hunspellx64)
                             Catch ex1 As Exception
                                 MessageBox.Show("Error writing Hunspellx64.dll" & vbCrLf & ex1.Message)
+                                Return Nothing
                             End Try
                             Continue While
                         Case "Hunspellx86.dll"
@@ -114,6 +115,7 @@ Public Class NHunspellToolTip
                                 IO.File.WriteAllBytes(mypath, My.Resources.Hunspellx86)
                             Catch ex1 As Exception
                                 MessageBox.Show("Error writing Hunspellx86.dll" & vbCrLf & ex1.Message)
+                                Return Nothing
                             End Try
                             Continue While
                         ' This case does not retry, so Obj stays Nothing and the function returns
@@ -152,7 +154,8 @@ Public Class NHunspellToolTip
         mySpellCheckControl.SetText(e.ToolTipText)
         myBitmap = New Bitmap(e.Bounds.Width, e.Bounds.Height)
         bufferGraphics = System.Drawing.Graphics.FromImage(myBitmap)
-        bufferGraphics.Clip = New Region(e.Bounds)
+        Dim clipRegion As New Region(e.Bounds)
+        bufferGraphics.Clip = clipRegion
 
         Dim myErrorRanges() As CharacterRange
 
@@ -207,6 +210,9 @@ Public Class NHunspellToolTip
         toolTipGraphics = e.Graphics
 
         toolTipGraphics.DrawImageUnscaled(myBitmap, 0, 0)
+        clipRegion.Dispose()
+        bufferGraphics.Dispose()
+        myBitmap.Dispose()
 
         e.DrawBorder()
      
@@ -218,6 +224,7 @@ Public Class NHunspellToolTip
 
         ' The text is drawn last so it sits above the underline bitmap.
         System.Windows.Forms.TextRenderer.DrawText(e.Graphics, e.ToolTipText, e.Font, e.Bounds, Color.Black, Windows.Forms.TextFormatFlags.Default)
+        stringFormat.Dispose()
 
     End Sub
 

@@ -38,6 +38,26 @@ Public Class NHunspellToolTipTests
             SpellCheckOf(toolTip).SetText("wrld")
             Assert.Empty(SpellCheckOf(toolTip).GetSpellingErrorRanges())
         End Using
+
+        ' A native library that can't be written shows its message once and disables spell checking.
+        ' The timer closes each message, and frees the path after a second one so a retry would end.
+        File.Delete(nativeLibrary)
+        Directory.CreateDirectory(nativeLibrary)
+        Dim messages As Integer = 0
+        Using closer As New Timer With {.Interval = 200, .Enabled = True}
+            AddHandler closer.Tick, Sub()
+                                        If Application.OpenForms.Count = 0 Then Return
+                                        messages += 1
+                                        Application.OpenForms(0).Close()
+                                        If messages = 2 Then Directory.Delete(nativeLibrary)
+                                    End Sub
+            Using toolTip As New NHunspellToolTip.NHunspellToolTip()
+                SpellCheckOf(toolTip).SetText("wrld")
+                Assert.Empty(SpellCheckOf(toolTip).GetSpellingErrorRanges())
+            End Using
+        End Using
+        Assert.Equal(1, messages)
+        Directory.Delete(nativeLibrary)
         Directory.Delete(spellCheckFolder, True)
     End Sub
 
