@@ -9,7 +9,6 @@ Public Class NHunspellToolTip
     Inherits ToolTip
     Dim bufferGraphics As Graphics
     Dim myBitmap As Bitmap
-    Dim toolTipGraphics As Graphics
     Dim mySpellCheckControl As SpellCheckControl
 
     Public Sub New()
@@ -162,7 +161,6 @@ Public Class NHunspellToolTip
 
         myErrorRanges = mySpellCheckControl.GetSpellingErrorRanges()
 
-        Dim i As Integer
         Dim myStartString As Integer
         Dim myErrorString As String
         Dim mySizeWordsInSingleLine As System.Drawing.SizeF
@@ -207,24 +205,15 @@ Public Class NHunspellToolTip
 
         Next
 
-        toolTipGraphics = e.Graphics
-
-        toolTipGraphics.DrawImageUnscaled(myBitmap, 0, 0)
+        e.Graphics.DrawImageUnscaled(myBitmap, 0, 0)
         clipRegion.Dispose()
         bufferGraphics.Dispose()
         myBitmap.Dispose()
 
         e.DrawBorder()
-     
-        Dim stringFormat As New StringFormat
-
-        stringFormat.Alignment = StringAlignment.Near
-        stringFormat.LineAlignment = StringAlignment.Near
-
 
         ' The text is drawn last so it sits above the underline bitmap.
         System.Windows.Forms.TextRenderer.DrawText(e.Graphics, e.ToolTipText, e.Font, e.Bounds, Color.Black, Windows.Forms.TextFormatFlags.Default)
-        stringFormat.Dispose()
 
     End Sub
 
