@@ -161,41 +161,39 @@ Public Class NHunspellToolTip
 
         myErrorRanges = mySpellCheckControl.GetSpellingErrorRanges()
 
-        Dim myStartString As Integer
-        Dim myErrorString As String
+        Dim lineStart As Integer
+        Dim lineToWordEnd As String
         Dim mySizeWordsInSingleLine As System.Drawing.SizeF
-        Dim positionOfWordInLine As Integer
+        Dim waveY As Integer
         Dim myStartOfLine As Point
         Dim myEndOfLine As Point
-        Dim length As Integer
-        Dim mySizeWordsInSingleByte As System.Drawing.SizeF
-        Dim sizeFromStartOfLineToStartOfWord As Integer
+        Dim position As Integer
+        Dim wordSize As System.Drawing.SizeF
+        Dim widthToWordEnd As Integer
 
         ' For text "ab" & vbLf & "cd xy" with error "xy" (First 6, Length 2), the line starts at 4
-        ' and myErrorString is "cd xy", from the line start through the word.
-        For Each strWordRange As CharacterRange In myErrorRanges
-            myStartString = 1
-            For length = 1 To strWordRange.First
-                If Mid(e.ToolTipText, length, 1) = vbLf Then
-                    myStartString = length + 1
+        ' and lineToWordEnd is "cd xy", from the line start through the word.
+        For Each wordRange As CharacterRange In myErrorRanges
+            lineStart = 1
+            For position = 1 To wordRange.First
+                If Mid(e.ToolTipText, position, 1) = vbLf Then
+                    lineStart = position + 1
                 End If
             Next
-            myErrorString = Mid(e.ToolTipText, myStartString, strWordRange.First - myStartString + strWordRange.Length + 1)
+            lineToWordEnd = Mid(e.ToolTipText, lineStart, wordRange.First - lineStart + wordRange.Length + 1)
             ' The height up to the word's end reaches the bottom of the word's line, and the wave
             ' sits 2 px above it.
-            mySizeWordsInSingleLine = System.Windows.Forms.TextRenderer.MeasureText(Microsoft.VisualBasic.Left(e.ToolTipText, strWordRange.First + strWordRange.Length), e.Font, e.Bounds.Size, Windows.Forms.TextFormatFlags.Default)
-            positionOfWordInLine = CInt((mySizeWordsInSingleLine.Height) - 2)
-            mySizeWordsInSingleLine = System.Windows.Forms.TextRenderer.MeasureText(myErrorString, e.Font, e.Bounds.Size, Windows.Forms.TextFormatFlags.Default)
-            sizeFromStartOfLineToStartOfWord = CInt(mySizeWordsInSingleLine.Width)
+            mySizeWordsInSingleLine = System.Windows.Forms.TextRenderer.MeasureText(Microsoft.VisualBasic.Left(e.ToolTipText, wordRange.First + wordRange.Length), e.Font, e.Bounds.Size, Windows.Forms.TextFormatFlags.Default)
+            waveY = CInt((mySizeWordsInSingleLine.Height) - 2)
+            mySizeWordsInSingleLine = System.Windows.Forms.TextRenderer.MeasureText(lineToWordEnd, e.Font, e.Bounds.Size, Windows.Forms.TextFormatFlags.Default)
+            widthToWordEnd = CInt(mySizeWordsInSingleLine.Width)
 
-            myEndOfLine = New Point(sizeFromStartOfLineToStartOfWord, positionOfWordInLine)
+            myEndOfLine = New Point(widthToWordEnd, waveY)
 
-            mySizeWordsInSingleByte = System.Windows.Forms.TextRenderer.MeasureText(Mid(e.ToolTipText, strWordRange.First + 1, strWordRange.Length), e.Font, e.Bounds.Size, Windows.Forms.TextFormatFlags.Default)
+            wordSize = System.Windows.Forms.TextRenderer.MeasureText(Mid(e.ToolTipText, wordRange.First + 1, wordRange.Length), e.Font, e.Bounds.Size, Windows.Forms.TextFormatFlags.Default)
             ' Subtracting the word's own width turns its right edge into its left edge. First + 1
             ' converts the 0-based range to Mid's 1-based index.
-            length = CInt(sizeFromStartOfLineToStartOfWord - mySizeWordsInSingleByte.Width)
-
-            myStartOfLine = New Point(length, positionOfWordInLine)
+            myStartOfLine = New Point(CInt(widthToWordEnd - wordSize.Width), waveY)
 
             myStartOfLine.X = myStartOfLine.X + 2
 
