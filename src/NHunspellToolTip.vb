@@ -38,7 +38,7 @@ Public Class NHunspellToolTip
         Dim Obj As Object = Nothing
 
 
-        'create spellcehck directory
+        'create spellcheck directory
         Dim applicationPath As String
         applicationPath = System.IO.Path.GetDirectoryName( _
              System.Reflection.Assembly.GetCallingAssembly.Location)
@@ -100,7 +100,7 @@ Public Class NHunspellToolTip
                     fileName = System.IO.Path.GetFileName(mypath)
 
                     Select Case fileName
-                        'create x64 machine
+                        'write the x64 machine's native library
                         Case "Hunspellx64.dll"
                             Try
                                 IO.File.WriteAllBytes(mypath, My.Resources.Hunspellx64)
